@@ -35,6 +35,10 @@ Public Class UserConnection
     End Sub
 
     Private Sub ReadRecords()
+        'the caller attaches its handler just after New: no record may go before it is there
+        Do While LineReceivedEvent Is Nothing
+            Thread.Sleep(10)
+        Loop
         Try
             Dim header As String = ReadChars(HEADER_LENGTH)
             Do While header IsNot Nothing
