@@ -232,10 +232,10 @@ Public Class SQL_Bridge
     Private Sub CheckForRecord(ByRef Lshouldreturn As Boolean)
         MySelectCmd = ""
         Lshouldreturn = False
-        MySelectCmd = " SET QUOTED_IDENTIFIER OFF USE " & QuoteName(SQLDBase.Trim) & _
-             " SELECT * FROM " & SQLTableName() & "  WHERE [RECORD-LOC]=" & _
-             RecordLocValue()
         Try
+            MySelectCmd = " SET QUOTED_IDENTIFIER OFF USE " & QuoteName(SQLDBase.Trim) & _
+                 " SELECT * FROM " & SQLTableName() & "  WHERE [RECORD-LOC]=" & _
+                 RecordLocValue()
             Dim Reader As SqlDataReader
             Reader = GetDataReader(MySelectCmd, MyConnectionString)
             Reader.Read()
