@@ -79,8 +79,6 @@ Friend Class TdsSession
                     Case &H1
                         Dim headers As Integer = BitConverter.ToInt32(message, 0)
                         Batch(Encoding.Unicode.GetString(message, headers, message.Length - headers))
-                    Case &H6
-                        Done(&H20, 0)
                 End Select
                 Send()
                 message = ReadMessage(type)
