@@ -81,6 +81,7 @@ Public Class ServiceFixture
     Public Shared Function Send(ByVal ParamArray records As String()) As List(Of String)
         Dim replies As New List(Of String)
         Using client As New TcpClient("127.0.0.1", ServicePort)
+            client.ReceiveTimeout = 30000   'a record left unanswered fails the test instead of hanging it
             For Each record As String In records
                 Dim bytes As Byte() = Encoding.ASCII.GetBytes(record)
                 client.GetStream.Write(bytes, 0, bytes.Length)
