@@ -343,7 +343,7 @@ Friend Class TdsSession
     'A SQLite failure in SQL Server's words, where it has them.
     Private Function AsServerError(ByVal ex As Exception, ByVal verb As String) As ServerError
         If TypeOf ex Is ServerError Then Return DirectCast(ex, ServerError)
-        Dim message As String = ex.Message.Split(ControlChars.Lf)(ex.Message.Split(ControlChars.Lf).Length - 1).Trim()
+        Dim message As String = ex.Message.Substring(ex.Message.LastIndexOf(ControlChars.Lf) + 1).Trim()   'SQLite's own line
         Dim found As Match = Regex.Match(message, "^no such table: (.+)$")
         If found.Success Then Return New ServerError(208, "Invalid object name '" & found.Groups(1).Value & "'.")
         found = Regex.Match(message, "^NOT NULL constraint failed: (.+?)\.(.+)$")
