@@ -226,7 +226,7 @@ Public Class SQL_Bridge
     End Function
 
     Private Function RecordLocValue() As String
-        RecordLocValue = "'" & padQuotes(Mid$(HPData, Val(HPDataLength - 18), 19)) & "'"
+        RecordLocValue = "'" & padQuotes(Mid$(HPData, Math.Max(1, Val(HPDataLength) - 18), 19)) & "'"
     End Function
 
     Private Sub CheckForRecord(ByRef Lshouldreturn As Boolean)
@@ -372,7 +372,8 @@ Public Class SQL_Bridge
                     Try
                         If (TMPBufferIN1 < "19500000") Or (TMPBufferIN1 > "20501231") _
                         Or (TMPBufferIN1.Substring(4, 2) < "01") _
-                        Or (TMPBufferIN1.Substring(4, 2) > "12") Or (TMPBufferIN1.Substring(6, 2) < "01") Or (TMPBufferIN1.Substring(6, 2) > "31") Then
+                        Or (TMPBufferIN1.Substring(4, 2) > "12") Or (TMPBufferIN1.Substring(6, 2) < "01") Or (TMPBufferIN1.Substring(6, 2) > "31") _
+                        Or Not Date.TryParseExact(TMPBufferIN1, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing) Then
                             MySelectCmd = MySelectCmd & "NULL"
                         Else
                             TMPBufferIN1 = TMPBufferIN1.Substring(4, 2) & "/" & TMPBufferIN1.Substring(6, 2) & "/" & TMPBufferIN1.Substring(0, 4)
@@ -461,7 +462,8 @@ Public Class SQL_Bridge
                         Try
                             If (TMPBufferIN1 < "19500000") Or (TMPBufferIN1 > "20501231") _
                             Or (TMPBufferIN1.Substring(4, 2) < "01") _
-                             Or (TMPBufferIN1.Substring(4, 2) > "12") Or (TMPBufferIN1.Substring(6, 2) < "01") Or (TMPBufferIN1.Substring(6, 2) > "31") Then
+                             Or (TMPBufferIN1.Substring(4, 2) > "12") Or (TMPBufferIN1.Substring(6, 2) < "01") Or (TMPBufferIN1.Substring(6, 2) > "31") _
+                             Or Not Date.TryParseExact(TMPBufferIN1, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing) Then
                                 MySelectCmd = MySelectCmd & "NULL"
                             Else
                                 TMPBufferIN1 = TMPBufferIN1.Substring(4, 2) & "/" & TMPBufferIN1.Substring(6, 2) & "/" & TMPBufferIN1.Substring(0, 4)
