@@ -117,7 +117,8 @@ Public Class AMSNETSocketService
                 Dim client As New UserConnection(listener.AcceptTcpClient())
                 AddHandler client.LineReceived, AddressOf OnLineReceived
             Loop
-        Catch
+        Catch ex As Exception
+            UpdateLogFile("AMSNETSocketService.DoListen stopped listening on port " & PORT_NUM & ":" & Now.ToString & " " & ex.Message)
         End Try
 
     End Sub

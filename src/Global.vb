@@ -186,6 +186,7 @@ Module [Global]
             UpdateLogFile("ConnectionString: " & SafeConnectionString(ConnectionString))
             UpdateLogFile("SQLStatement: " & SQLStatement)
             UpdateLogFile("--------------------------------------------------------")
+            SQLcmd.Connection.Close()
         End Try
 
         'Return the Reader
@@ -283,6 +284,9 @@ Module [Global]
             UpdateLogFile(SQLStatement)
             UpdateLogFile(SafeConnectionString(ConnectionString))
             UpdateLogFile("--------------------------------------------------------")
+
+            If Not (cmd Is Nothing) Then cmd.Dispose()
+            If Not (conn Is Nothing) Then conn.Close()
 
         End Try
 

@@ -59,6 +59,7 @@ Imports System.Configuration.Install
     Private Sub ProjectInstaller_AfterInstall(ByVal sender As System.Object, ByVal e As System.Configuration.Install.InstallEventArgs) Handles MyBase.AfterInstall
         Dim sc As New ServiceProcess.ServiceController("AMSNETSocketService")
         sc.Start()
+        sc.Dispose()
 
     End Sub
 
