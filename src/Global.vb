@@ -5,6 +5,7 @@ Imports System.Text.RegularExpressions
 Module [Global]
     Public DebugTrace As String
     Public GlobalError As Boolean = False
+    Private LogFileLock As New Object
 
 
     Public Function dbInfo(ByVal DBConnectionString As String, ByVal DBselectCMD As String) As System.Data.DataTable
@@ -133,9 +134,12 @@ Module [Global]
         MYTRACE = DebugTrace
         If MYTRACE = "0" Then Exit Sub
 
-        FileOpen(1, (System.Windows.Forms.Application.StartupPath & "\socketServerlog.txt"), OpenMode.Append)
-        PrintLine(1, MSG)
-        FileClose(1)
+        'one connection at a time: a file open for append can't be opened again until it is closed
+        SyncLock LogFileLock
+            FileOpen(1, (System.Windows.Forms.Application.StartupPath & "\socketServerlog.txt"), OpenMode.Append)
+            PrintLine(1, MSG)
+            FileClose(1)
+        End SyncLock
 
     End Sub
 

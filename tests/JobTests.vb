@@ -115,6 +115,10 @@ Public Class JobTests
         Dim log As String = File.ReadAllText(ServiceFixture.LogFile)
         Assert.Contains("MISSING A FAILED. TABLE DOES NOT EXIST", log)
         Assert.DoesNotContain(ServiceFixture.Password, log)
+        'connections that log at the same moment each get every reply
+        Dim together As Tasks.Task(Of String())() = Enumerable.Range(0, 4).Select(Function(i) Tasks.Task.Run(
+            Function() Replies(Enumerable.Repeat(Record("A", "MISSING", "FIRST     " & Loc1, trace:="2"), 10).ToArray()))).ToArray()
+        Assert.All(together, Sub(connection) Assert.All(connection.Result, Sub(reply) Assert.StartsWith("MISSING A FAILED", reply)))
         File.Delete(ServiceFixture.LogFile)
         Replies(Record("A", "LENGTHS", "FIRST     " & Loc1, trace:="1"))
         Assert.False(File.Exists(ServiceFixture.LogFile))
