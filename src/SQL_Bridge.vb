@@ -16,7 +16,7 @@ Public Class SQL_Bridge
     Private TMPBufferIN As String
     Private mySOCKET As String
 
-    Private SQLport As String
+    Private TraceFlag As String
     Private HPUser As String
     Private HPProgram As String
     Private HPFunction As String
@@ -25,7 +25,7 @@ Public Class SQL_Bridge
     Private HPAccount As String
     Private HPDataset As String
     Private HPDataLength As String
-    Private HPFiller As String
+    Private HPsaPass As String
     Private SQLsaPass As String
     Private HPData As String
 
@@ -63,7 +63,7 @@ Public Class SQL_Bridge
                 Exit Sub
             End If
             SQLserver = Mid(MainData, 1, 15)
-            SQLport = Mid(MainData, 16, 5)
+            TraceFlag = Mid(MainData, 16, 5)
             HPUser = Mid(MainData, 21, 8)
             HPProgram = Mid(MainData, 29, 8)
             HPFunction = Mid(MainData, 37, 1)
@@ -72,9 +72,9 @@ Public Class SQL_Bridge
             HPAccount = Mid(MainData, 52, 8)
             HPDataset = Mid(MainData, 60, 16)
             HPDataLength = Mid(MainData, 76, 4)
-            HPFiller = Mid(MainData, 80, 15)
-            DebugTrace = SQLport.Trim
-            SQLsaPass = HPFiller.Trim
+            HPsaPass = Mid(MainData, 80, 15)
+            DebugTrace = TraceFlag.Trim
+            SQLsaPass = HPsaPass.Trim
             HPData = Mid(MainData, 97)
             If SQLserver.Trim = "" Or String.IsNullOrEmpty(SQLserver) Then
                 UpdateLogFile("******************************************************************")
@@ -213,7 +213,7 @@ Public Class SQL_Bridge
     End Sub
 
     Private Function LogSafeData() As String
-        'hide the sa password carried in the filler field
+        'hide the sa password (columns 80-94)
         LogSafeData = Mid(MainData, 1, 79) & Space(Len(Mid(MainData, 80, 15))) & Mid(MainData, 95)
     End Function
 
