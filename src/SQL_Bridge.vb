@@ -313,12 +313,12 @@ Public Class SQL_Bridge
 
     Public Sub AddSQL(ByVal addDatatable As DataTable)
         Dim TMPBufferIN1 As String = ""
-        Dim value As Integer
+        Dim precision As Integer
         Dim IncRow As Integer
         Dim dr As DataRow
-        Dim dcim As Integer
+        Dim decimalPlaces As Integer
         Dim adjustment As System.Decimal
-        Dim scale As Integer = 1
+        Dim divisor As Integer = 1
         IncRow = 1
         MySelectCmd = " SET QUOTED_IDENTIFIER OFF USE " & QuoteName(SQLDBase.Trim) & " INSERT INTO " & SQLTableName() & " ("
         For Each dr In addDatatable.Rows
@@ -350,16 +350,16 @@ Public Class SQL_Bridge
                     IncRow = IncRow + 19
                 Case "decimal", "numeric"
                     Try
-                        value = dr(3)
-                        dcim = dr(4)
-                        If dcim > 0 Then
-                            scale = 10 ^ (dcim)
+                        precision = dr(3)
+                        decimalPlaces = dr(4)
+                        If decimalPlaces > 0 Then
+                            divisor = 10 ^ decimalPlaces
                         Else
-                            scale = 1
+                            divisor = 1
                         End If
-                        adjustment = Val(Mid$(HPData, IncRow, value)) / scale
+                        adjustment = Val(Mid$(HPData, IncRow, precision)) / divisor
                         MySelectCmd = MySelectCmd & adjustment.ToString
-                        IncRow = IncRow + value
+                        IncRow = IncRow + precision
                     Catch ex As Exception
                         UpdateLogFile("******************************************************************")
                         UpdateLogFile("AddSQL caused an exception with decimal - " & Now.ToString)
@@ -402,12 +402,12 @@ Public Class SQL_Bridge
     End Sub
     Private Function UpdateSQL(ByVal UPDatatable As DataTable) As String
         Dim TMPBufferIN1 As String = ""
-        Dim value As Integer
+        Dim precision As Integer
         Dim IncRow As Integer
         Dim dr As DataRow
-        Dim dcim As Integer
+        Dim decimalPlaces As Integer
         Dim adjustment As System.Decimal
-        Dim scale As Integer = 1
+        Dim divisor As Integer = 1
         IncRow = 1
         MySelectCmd = ""
         For Each dr In UPDatatable.Rows
@@ -439,16 +439,16 @@ Public Class SQL_Bridge
                     IncRow = IncRow + 19
                 Case "decimal", "numeric"
                     Try
-                        value = dr(3)
-                        dcim = dr(4)
-                        If dcim > 0 Then
-                            scale = 10 ^ (dcim)
+                        precision = dr(3)
+                        decimalPlaces = dr(4)
+                        If decimalPlaces > 0 Then
+                            divisor = 10 ^ decimalPlaces
                         Else
-                            scale = 1
+                            divisor = 1
                         End If
-                        adjustment = Val(Mid$(HPData, IncRow, value)) / scale
+                        adjustment = Val(Mid$(HPData, IncRow, precision)) / divisor
                         MySelectCmd = MySelectCmd & adjustment.ToString
-                        IncRow = IncRow + value
+                        IncRow = IncRow + precision
                     Catch ex As Exception
                         UpdateLogFile("******************************************************************")
                         UpdateLogFile("UpdateSQL caused an exception with decimal - " & Now.ToString)
