@@ -12,7 +12,7 @@ Imports System.Threading.Thread
 Public Class SQL_Bridge
     Private MainData As String
     Private SQLserver As String
-    Private RESULT As Object
+    Private RESULT As String
     Private TMPBufferIN As String
     Private mySOCKET As String
 
@@ -51,7 +51,6 @@ Public Class SQL_Bridge
     End Property
     Public Sub ProcessData()
         Dim Lshouldreturn As Boolean
-        Dim oDS As DataSet
         Dim dbinfoDT As DataTable
         Try
             If MainData.Trim = "" Or String.IsNullOrEmpty(MainData) Then
@@ -109,7 +108,6 @@ Public Class SQL_Bridge
             Exit Sub
         End Try
         dbinfoDT = New DataTable
-        oDS = New DataSet
         If HPGroup.Trim = "PUB" Then
             SQLDBase = HPAccount.Trim
         Else
@@ -180,7 +178,7 @@ Public Class SQL_Bridge
                 RecordLocValue()
             Case "D"
                 If HPDbase.Trim = "DRADEREX2" AndAlso HPDataset.Trim = "STYLES" Then
-                    DeletePictureAndSketch((Mid$(HPData, 3, 12)))
+                    DeletePictureAndSketch(Mid$(HPData, 3, 12))
                 End If
                 MySelectCmd = " SET QUOTED_IDENTIFIER OFF USE " & QuoteName(SQLDBase.Trim) & _
                 " DELETE FROM " & SQLTableName() & "  WHERE [RECORD-LOC]=" & _
@@ -193,8 +191,8 @@ Public Class SQL_Bridge
         End Select
         'execute update
         RESULT = DBupdate(MyConnectionString, MySelectCmd, HPUser)
-        If Not (RESULT.ToString = "OK") Then
-            data = RESULT.ToString.Trim & HPDataset.Trim & " " & HPFunction.Trim & " FAILED "
+        If Not (RESULT = "OK") Then
+            data = RESULT.Trim & HPDataset.Trim & " " & HPFunction.Trim & " FAILED "
             UpdateLogFile("******************************************************************")
             UpdateLogFile("from ProcessData - dbupdate did not return an OK")
             UpdateLogFile(data & Now.ToString)
@@ -206,7 +204,7 @@ Public Class SQL_Bridge
               HPDbase.Trim = "DRADEREX2" AndAlso _
               HPDataset.Trim = "STYLES" AndAlso _
               HPFunction.Trim = "A" Then
-                CopySTDPictureToStyle((HPData.Substring(2, 12)))
+                CopySTDPictureToStyle(HPData.Substring(2, 12))
 
             End If
         End If
@@ -244,8 +242,7 @@ Public Class SQL_Bridge
                 data = "Failed on GetDatareader in checkforrecord"
                 Lshouldreturn = True
             End If
-            Dim Function1 As String = HPFunction.Trim
-            Select Case Function1.Trim
+            Select Case HPFunction.Trim
                 Case "A"
                     If Reader.HasRows = True Then
                         HPFunction = "U"
@@ -260,7 +257,7 @@ Public Class SQL_Bridge
                         Lshouldreturn = True
                     End If
                 Case Else
-                    UpdateLogFile("HP sent wrong function " & Function1)
+                    UpdateLogFile("HP sent wrong function " & HPFunction.Trim)
                     UpdateLogFile("HPData = " & HPData)
                     Lshouldreturn = True
             End Select
@@ -286,8 +283,8 @@ Public Class SQL_Bridge
             & "FROM [DRADEREX2_STYLES_NET] WHERE [STYLE_CLR]='" & padQuotes(LSet(StyleClr, 12).Substring(0, 8)) _
             & "STD ')"
             RESULT = DBupdate(MyConnectionString, MySelectCmd, HPUser)
-            If Not (RESULT.ToString = "OK") Then
-                data = RESULT.ToString.Trim & HPDataset.Trim & " " & HPFunction.Trim & " FAILED"
+            If Not (RESULT = "OK") Then
+                data = RESULT.Trim & HPDataset.Trim & " " & HPFunction.Trim & " FAILED"
                 UpdateLogFile(data)
                 UpdateLogFile("HPData = " & HPData.Trim)
             End If
@@ -546,17 +543,13 @@ Public Class SQL_Bridge
     End Sub
 
     Private Function padQuotes(ByVal instring As String) As String
-        Dim TMPBufferIN As String = ""
-        Dim lastLen As Integer
-        Dim value As String = instring
-        lastLen = value.Length
-        For lngate As Integer = 1 To lastLen
-            TMPBufferIN = TMPBufferIN & Mid(value, lngate, 1)
-            If Mid(value, lngate, 1) = "'" Then
-                TMPBufferIN = TMPBufferIN & Mid(value, lngate, 1)
+        Dim padded As String = ""
+        For position As Integer = 1 To instring.Length
+            padded = padded & Mid(instring, position, 1)
+            If Mid(instring, position, 1) = "'" Then
+                padded = padded & Mid(instring, position, 1)
             End If
         Next
-        value = TMPBufferIN
-        padQuotes = value
+        padQuotes = padded
     End Function
 End Class
