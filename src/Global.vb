@@ -130,13 +130,11 @@ Module [Global]
     End Function
     Public Sub UpdateLogFile(ByVal MSG As String)
 
-        Dim MYTRACE As String
-        MYTRACE = DebugTrace
-        If MYTRACE = "0" Then Exit Sub
+        If DebugTrace = "0" Then Exit Sub
 
         'one connection at a time: a file open for append can't be opened again until it is closed
         SyncLock LogFileLock
-            FileOpen(1, (System.Windows.Forms.Application.StartupPath & "\socketServerlog.txt"), OpenMode.Append)
+            FileOpen(1, System.Windows.Forms.Application.StartupPath & "\socketServerlog.txt", OpenMode.Append)
             PrintLine(1, MSG)
             FileClose(1)
         End SyncLock
