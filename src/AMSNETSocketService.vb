@@ -132,15 +132,11 @@ Public Class AMSNETSocketService
         '------------------------------------
         'Return Data to the Client
         '------------------------------------
-        ReplyToSender(LSet(anewrequest.data, 256), sender, 256)
-        anewrequest = Nothing
-        data = ""
-        Exit Sub
+        ReplyToSender(anewrequest.data, sender, 256)
     End Sub
 
     Private Sub ReplyToSender(ByVal strMessage As String, ByVal sender As UserConnection, ByVal msglength As Integer)
         sender.SendData(LSet(strMessage, msglength), msglength)
-        Exit Sub
     End Sub
 
     Private Sub SendToClients(ByVal strMessage As String, ByVal sender As UserConnection)

@@ -3,7 +3,7 @@ Imports System.Text
 Imports System.Threading
 
 'One client connection: reads the records the client writes, one after another,
-'and raises LineReceived for each; SendData writes the reply.
+'and raises LineReceived for each; SendData writes the reply, which its callers pad to its length.
 'A record is a 96-character header and then as many data characters as its columns 76-79 give.
 Public Class UserConnection
     Private Const HEADER_LENGTH As Integer = 96
@@ -30,7 +30,7 @@ Public Class UserConnection
     End Property
 
     Public Sub SendData(ByVal data As String, ByVal length As Integer)
-        Dim bytes As Byte() = Encoding.ASCII.GetBytes(LSet(data, length))
+        Dim bytes As Byte() = Encoding.ASCII.GetBytes(data)
         client.GetStream.Write(bytes, 0, length)
     End Sub
 
